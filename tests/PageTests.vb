@@ -50,9 +50,6 @@ Public Class PageTests
     ' A new client, and so a new session, for each test.
     Private ReadOnly Client As New HttpClient() With {.BaseAddress = New Uri(Site.Address)}
 
-    Public Sub New(site As Site)
-    End Sub
-
     <Fact>
     Public Sub PageOpensWithFormAnchorAndScripts()
         Dim html = Client.GetStringAsync("hosts/processkey.aspx").Result
