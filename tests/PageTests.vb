@@ -17,7 +17,8 @@ End Class
 Public Class Site
     Implements IDisposable
 
-    Public Const Address = "http://127.0.0.1:8181/"
+    Private Const Port = "8181"
+    Public Const Address = "http://127.0.0.1:" & Port & "/"
     Private ReadOnly Server As Process
 
     Public Sub New()
@@ -27,7 +28,7 @@ Public Class Site
         File.Copy(GetType(Site).Assembly.Location, root & "/bin/Tests.dll")
         File.WriteAllText(root & "/setkey.ashx", "<%@ WebHandler Language=""VB"" Class=""Tests.SetKeyHandler"" %>")
         Dim start As New ProcessStartInfo("sh", $"{repo}/start.sh {root}") With {.UseShellExecute = False}
-        start.EnvironmentVariables("PORT") = "8181"
+        start.EnvironmentVariables("PORT") = Port
         Server = Process.Start(start)
         For i = 1 To 60
             Try
